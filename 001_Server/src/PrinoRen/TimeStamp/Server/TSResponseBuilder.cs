@@ -37,8 +37,7 @@ namespace PrinoRen.TimeStamp.Server
                 try
                 {
                     // On Granted, eRequestPKIStatus is set to Granted just above the check that
-                    // follows, so the failure-info and free-text branch here, and the matching one
-                    // in finally, never run.
+                    // follows, so the failure-info and free-text branch here never runs.
                     if (p_eRequestPKIStatus == PKIStatus_Enum.Granted)
                     {
                         //All Is Well - Let Us Send Sequence
@@ -53,10 +52,10 @@ namespace PrinoRen.TimeStamp.Server
                     }
                     else
                     {
+                        oSequenceNode = TSACommon.GetSequenceNode();
                         oPKIStatusInfoeNode = TSACommon.GetPKIStateNode(p_eRequestPKIStatus);
-                        // This line replaces the status node from the previous line, so only the
-                        // node built from the failure info is kept.
-                        oPKIStatusInfoeNode = TSACommon.GetPKIStateNode(p_eRequestPKIFailureInfo);
+                        oPKIFailureInfoNode = TSACommon.GetPKIFailureInfoNode(p_eRequestPKIFailureInfo);
+                        oPKIFreeTextNode = TSACommon.GetPKIFreeTextNode(string.Empty);
                     }
                 }
                 catch (Exception exc)
@@ -65,22 +64,22 @@ namespace PrinoRen.TimeStamp.Server
                     Logger.Instance().Error(exc);
                     eRequestPKIStatus = PKIStatus_Enum.Rejection;
                     oPKIStatusInfoeNode = TSACommon.GetPKIStateNode(PKIStatus_Enum.Rejection);
-                    oPKIStatusInfoeNode = TSACommon.GetPKIStateNode((PKIStatus_Enum)PKIFailureInfo_Enum.other);
+                    oPKIFailureInfoNode = TSACommon.GetPKIFailureInfoNode(PKIFailureInfo_Enum.other);
+                    oPKIFreeTextNode = TSACommon.GetPKIFreeTextNode(string.Empty);
                 }
                 finally
                 {
-                    // The finally block adds children only for Granted requests. For any other
-                    // status, oPKIStatusInfoeNode is built but never attached, so the response
-                    // root is sent without it.
+                    // PKIStatusInfo (status, free text, failure info) goes out for every status;
+                    // the token only for Granted requests.
+                    oResponseRootNode.AddChild(oSequenceNode);
+                    oSequenceNode.AddChild(oPKIStatusInfoeNode);
+                    if (eRequestPKIStatus != PKIStatus_Enum.Granted)
+                    {
+                        oSequenceNode.AddChild(oPKIFreeTextNode);
+                        oSequenceNode.AddChild(oPKIFailureInfoNode);
+                    }
                     if (p_eRequestPKIStatus == PKIStatus_Enum.Granted)
                     {
-                        oResponseRootNode.AddChild(oSequenceNode);
-                        oSequenceNode.AddChild(oPKIStatusInfoeNode);
-                        if (eRequestPKIStatus != PKIStatus_Enum.Granted)
-                        {
-                            oSequenceNode.AddChild(oPKIFailureInfoNode);
-                            oSequenceNode.AddChild(oPKIFreeTextNode);
-                        }
                         Asn1Node oSignedNode;
 
                         // The TSTInfo is built from the request tree, so the imprint and nonce are
