@@ -13,7 +13,6 @@ Imports Xunit
 Public Class TimeStampClientTests
     Private Shared ReadOnly Hash As Byte() = SHA1.Create().ComputeHash(New Byte() {1, 2, 3})
     Private Shared ReadOnly TsaCertificate As X509Certificate2 = Certificate.GetSignCertificate(True, False)
-    Private Shared ReadOnly Data As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data")
 
     <Fact>
     Public Sub CreateRequestHoldsVersionImprintNonceAndCertReq()
@@ -54,7 +53,7 @@ Public Class TimeStampClientTests
         Dim otherHash = SHA1.Create().ComputeHash(New Byte() {4})
         Assert.Equal(PKIStatus_Enum.Rejection, TSAResponseClient.ValdiateTSAResponse(response, otherHash, TsaCertificate, nonce, True))
         Assert.Equal(PKIStatus_Enum.Rejection, TSAResponseClient.ValdiateTSAResponse(response, Hash, TsaCertificate, Guid.NewGuid(), True))
-        Assert.Equal(PKIStatus_Enum.Rejection, TSAResponseClient.ValdiateTSAResponse(response, Hash, New X509Certificate2(Path.Combine(Data, "ca.cer")), nonce, True))
+        Assert.Equal(PKIStatus_Enum.Rejection, TSAResponseClient.ValdiateTSAResponse(response, Hash, New X509Certificate2(Path.Combine(RevokedSigner.Data, "ca.cer")), nonce, True))
         Assert.Equal(PKIFailureInfo_Enum.timeNotAvailable, TSAResponseClient.PKIFailureInfo)
 
         ' The server rejects a SHA-256 imprint: SEQUENCE { version, SEQUENCE { SEQUENCE { sha256, NULL }, OCTET STRING } }.
@@ -66,13 +65,7 @@ Public Class TimeStampClientTests
 
     <Fact>
     Public Sub ValdiateTSAResponseReportsARevokedTsaCertificate()
-        ' The test CA and its CRL, which revokes revoked.pfx, go into Mono's store.
-        For Each arguments In {"-add -c CA ", "-add -crl CA "}
-            Dim certmgr = Process.Start(New ProcessStartInfo("certmgr", arguments & Path.Combine(Data, If(arguments.Contains("crl"), "ca.crl", "ca.cer"))) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            certmgr.StandardOutput.ReadToEnd()
-            certmgr.WaitForExit()
-        Next
-        Dim revoked As New X509Certificate2(Path.Combine(Data, "revoked.pfx"), "test")
+        Dim revoked = RevokedSigner.Load()
 
         ' The server's response, its TSTInfo signed again by the revoked certificate.
         Dim nonce = Guid.NewGuid()
