@@ -132,16 +132,19 @@ Namespace PrinoRen.TimeStamp.Common
             Return oResponse
         End Function
 
+        Private Shared Function GetGenTime(ByVal p_oResponse As Asn1Node) As String
+            Return System.Text.Encoding.ASCII.GetString(GetTSTInfoNode(p_oResponse).GetChildNode(4).Data)
+        End Function
+
         Public Shared Function GetTimeStampAsString(ByVal p_aResponse As Byte()) As String
-            Return System.Text.Encoding.ASCII.GetString(GetTSTInfoNode(LoadResponse(p_aResponse)).GetChildNode(4).Data)
+            Return GetGenTime(LoadResponse(p_aResponse))
         End Function
 
         ''' <summary>
         ''' genTime in local time, as certificates give their validity period.
         ''' </summary>
         Public Shared Function GetTimeStamp(ByVal p_oResponse As Asn1Node) As Date
-            Dim sGenTime = System.Text.Encoding.ASCII.GetString(GetTSTInfoNode(p_oResponse).GetChildNode(4).Data)
-            Return Date.ParseExact(sGenTime, New String() {"yyyyMMddHHmmss.FFFZ", "yyyyMMddHHmmssZ"}, Globalization.CultureInfo.InvariantCulture, _
+            Return Date.ParseExact(GetGenTime(p_oResponse), New String() {"yyyyMMddHHmmss.FFFZ", "yyyyMMddHHmmssZ"}, Globalization.CultureInfo.InvariantCulture, _
                                    Globalization.DateTimeStyles.AdjustToUniversal Or Globalization.DateTimeStyles.AssumeUniversal).ToLocalTime()
         End Function
 
