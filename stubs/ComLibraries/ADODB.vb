@@ -5,7 +5,6 @@ Namespace ADODB
 
     Public Enum StreamWriteEnum
         adWriteChar = 0
-        adWriteLine = 1
     End Enum
 
     ''' <summary>
@@ -31,7 +30,7 @@ Namespace ADODB
         End Property
 
         Public Sub WriteText(ByVal Data As String, Optional ByVal Options As StreamWriteEnum = StreamWriteEnum.adWriteChar)
-            Dim bytes = Encoding.GetEncoding(Charset).GetBytes(If(Options = StreamWriteEnum.adWriteLine, Data & vbCrLf, Data))
+            Dim bytes = Encoding.GetEncoding(Charset).GetBytes(Data)
             _data.Write(bytes, 0, bytes.Length)
         End Sub
 

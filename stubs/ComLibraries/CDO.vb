@@ -83,13 +83,12 @@ Namespace CDO
         Public Sub CreateMHTMLBody(ByVal URL As String, Optional ByVal Flags As CdoMHTMLFlags = CdoMHTMLFlags.cdoSuggestDefault, Optional ByVal UserName As String = "", Optional ByVal Password As String = "")
             Parts.Clear()
             ContentMediaType = "multipart/related"
-            Dim page As New BodyPart()
+            Dim page = CType(AddBodyPart(-1), BodyPart)
             page.ContentMediaType = "text/html"
             page.ContentTransferEncoding = "quoted-printable"
             Using client As New Net.WebClient()
                 page.Content = client.DownloadData(URL)
             End Using
-            Parts.Add(page)
         End Sub
 
         Public Overrides Function GetStream() As ADODB.Stream
