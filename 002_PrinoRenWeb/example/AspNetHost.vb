@@ -35,6 +35,7 @@ End Class
 Friend Class WorkerRequest
     Inherits SimpleWorkerRequest
 
+    Private ReadOnly _page As String
     Private ReadOnly _method As String
     Private ReadOnly _headers As Dictionary(Of String, String)
     Private ReadOnly _body As Byte()
@@ -44,10 +45,28 @@ Friend Class WorkerRequest
 
     Public Sub New(ByVal method As String, ByVal page As String, ByVal query As String, ByVal headers As Dictionary(Of String, String), ByVal body As Byte())
         MyBase.New(page, query, TextWriter.Null)
+        _page = page
         _method = method
         _headers = New Dictionary(Of String, String)(headers, StringComparer.OrdinalIgnoreCase)
         _body = body
     End Sub
+
+    ' The page may stand in a subfolder; SimpleWorkerRequest would take all after its first "/" as path info.
+    Public Overrides Function GetUriPath() As String
+        Return "/" & _page
+    End Function
+
+    Public Overrides Function GetFilePath() As String
+        Return "/" & _page
+    End Function
+
+    Public Overrides Function GetPathInfo() As String
+        Return ""
+    End Function
+
+    Public Overrides Function GetFilePathTranslated() As String
+        Return Path.Combine(GetAppPathTranslated(), _page)
+    End Function
 
     Public Overrides Function GetHttpVerbName() As String
         Return _method

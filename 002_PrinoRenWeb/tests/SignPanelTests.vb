@@ -9,7 +9,8 @@ Imports Xunit
 ''' </summary>
 Public Class SignPanelTests
     Private Const Url As String = "http://127.0.0.1:18320/Default.aspx"
-    Private Shared ReadOnly Site As HttpListener = Program.Serve(Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "site")), "http://127.0.0.1:18320/")
+    Private Shared ReadOnly SiteFolder As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "site"))
+    Private Shared ReadOnly Site As HttpListener = Program.Serve(SiteFolder, "http://127.0.0.1:18320/")
 
     ''' <summary>The MHT field of the page after a click on Sign, its quoted-printable soft line breaks removed.</summary>
     Private Shared Function MhtAfterSignClick(ByVal url As String) As String
@@ -36,6 +37,18 @@ Public Class SignPanelTests
     <InlineData("?mode=dynamic")>
     Public Sub VerifiesWhatTheBrowserSigned(ByVal query As String)
         Assert.Equal("Signature verified: True", Browser.SignAndPost(Url & query))
+    End Sub
+
+    <Fact>
+    Public Sub VerifiesOnAPageInASubfolderWithTheSitesProviders()
+        Dim subfolder = Path.Combine(SiteFolder, "orders")
+        Directory.CreateDirectory(subfolder)
+        File.Copy(Path.Combine(SiteFolder, "Default.aspx"), Path.Combine(subfolder, "Default.aspx"), True)
+        Try
+            Assert.Equal("Signature verified: True", Browser.SignAndPost("http://127.0.0.1:18320/orders/Default.aspx"))
+        Finally
+            Directory.Delete(subfolder, True)
+        End Try
     End Sub
 
     <Fact>

@@ -90,7 +90,7 @@ Namespace UI
                 If _cryptoProvidersFolderPath = "" Then
 
                     Try
-                        Return Context.Server.MapPath(".") + "\bin"
+                        Return Context.Server.MapPath("~") + "\bin"
                     Catch ex As Exception
                         Return ""
                     End Try
