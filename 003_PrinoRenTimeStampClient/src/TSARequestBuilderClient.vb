@@ -43,6 +43,13 @@ Public Class TSARequestBuilderClient
         Try
             Dim response As WebResponse = request.GetResponse
             Dim readLength = response.ContentLength
+            ' A chunked answer gives no length: read it to its end.
+            If readLength < 0 Then
+                Dim chunkedResponse As New IO.MemoryStream()
+                response.GetResponseStream.CopyTo(chunkedResponse)
+                response.Close()
+                Return chunkedResponse.ToArray()
+            End If
             Dim bytesReturn = CType(Array.CreateInstance(Type.GetType("System.Byte"), readLength), Byte())
             Dim responseStream = response.GetResponseStream
             Dim offset As Integer = 0

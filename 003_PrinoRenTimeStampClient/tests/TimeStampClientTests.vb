@@ -39,6 +39,30 @@ Public Class TimeStampClientTests
     End Sub
 
     <Fact>
+    Public Sub SendRequestReadsAChunkedAnswer()
+        Dim nonce = Guid.NewGuid()
+        Dim listener As New Net.HttpListener()
+        listener.Prefixes.Add("http://127.0.0.1:18319/tsa/")
+        listener.Start()
+        Try
+            Dim answering = Threading.Tasks.Task.Run(Sub()
+                                                         Dim context = listener.GetContext()
+                                                         Dim request As New MemoryStream()
+                                                         context.Request.InputStream.CopyTo(request)
+                                                         Dim reply = TSAManager.GetResponse(request.ToArray())
+                                                         context.Response.SendChunked = True
+                                                         context.Response.OutputStream.Write(reply, 0, reply.Length)
+                                                         context.Response.Close()
+                                                     End Sub)
+            Dim response = TSARequestBuilderClient.SendRequest(TSARequestBuilderClient.CreateRequest(Hash, nonce), "http://127.0.0.1:18319/tsa/")
+            answering.Wait()
+            Assert.Equal(PKIStatus_Enum.Granted, TSAResponseClient.ValdiateTSAResponse(response, Hash, TsaCertificate, nonce, True))
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ValdiateTSAResponseGrantsTheServersResponse()
         Dim nonce = Guid.NewGuid()
         Dim response = TSAManager.GetResponse(TSARequestBuilderClient.CreateRequest(Hash, nonce))
