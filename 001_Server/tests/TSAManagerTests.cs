@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using System.Security.Cryptography.Pkcs;
+using System.Threading.Tasks;
 using LipingShare.LCLib.Asn1Processor;
 using PrinoRen.TimeStamp.Common;
 using PrinoRen.TimeStamp.Server;
@@ -57,5 +58,18 @@ public class TSAManagerTests
         Assert.Equal(new byte[] { (byte)PKIStatus_Enum.Rejection }, statusInfo.GetChildNode(0).Data);
         Assert.Equal(0x30, statusInfo.GetChildNode(1).Tag);
         Assert.Equal(new byte[] { (byte)failureInfo }, statusInfo.GetChildNode(2).Data);
+    }
+
+    // Requests handled at the same time on two threads each get their own failure info.
+    [Fact]
+    public void ConcurrentRequestsGetTheirOwnFailureInfo()
+    {
+        byte[] badAlg = Bytes("3013020101" + "300E300906052B0E03021A0500" + "020101"), badDataFormat = Bytes("3003010101");
+        Action<byte[], PKIFailureInfo_Enum> answers = (request, failureInfo) =>
+        {
+            for (int i = 0; i < 50000; i++)
+                Assert.Equal(new byte[] { (byte)failureInfo }, Response(request).GetChildNode(0).GetChildNode(2).Data);
+        };
+        Parallel.Invoke(() => answers(badAlg, PKIFailureInfo_Enum.badAlg), () => answers(badDataFormat, PKIFailureInfo_Enum.badDataFormat));
     }
 }

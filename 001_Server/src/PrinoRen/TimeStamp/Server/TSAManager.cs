@@ -17,12 +17,13 @@ namespace PrinoRen.TimeStamp.Server
     public class TSAManager
     {
 
+        [ThreadStatic]
         static PKIStatus_Enum m_ePKIStatus;
         static PKIFailureInfo_Enum m_ePKIFailureInfo;
         static string LegalCADirectory = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LegalCA");
         /// <summary>
-        /// Not safe for concurrent callers: the status and failure info pass through static fields
-        /// that another request can overwrite between the parse and the build.
+        /// The status and failure info pass through per-thread static fields, so concurrent callers
+        /// on other threads do not overwrite them between the parse and the build.
         /// </summary>
         public static byte[] GetResponse(byte[] p_oRequestAsByte)
         {

@@ -12,10 +12,11 @@ namespace PrinoRen.TimeStamp.Server
     public class TSRequestParser
     {
         /// <summary>
-        /// Shared across all callers and only meaningful when read right after ParseRequest on the
-        /// same thread. It is not reset on success, so after a Granted result it still holds the
-        /// last rejection's value.
+        /// Kept per thread and only meaningful when read right after ParseRequest on the same
+        /// thread. It is not reset on success, so after a Granted result it still holds the
+        /// thread's last rejection's value.
         /// </summary>
+        [ThreadStatic]
         static PKIFailureInfo_Enum m_ePKIFailureInfo;
         public static PKIFailureInfo_Enum PKIFailureInfo
         {
