@@ -5,6 +5,7 @@ Namespace PrinoRen.TimeStamp.Common
     ''' </summary>
     Public Enum PKIStatus_Enum
         Granted = 0
+        grantedWithMods = 1
         Rejection = 2
         revocationFailure = 6
     End Enum

@@ -47,7 +47,7 @@ Public Class TSAResponseClient
                     ' Get the Status
                     eStatus = GetPKIStatus(oResponse)
 
-                    If eStatus = PKIStatus_Enum.granted Then
+                    If eStatus = PKIStatus_Enum.granted OrElse eStatus = PKIStatus_Enum.grantedWithMods Then
 
                         ' Verify the Signature
                         If VerifyCMSData(oResponse) Then

@@ -80,6 +80,12 @@ Public Class TimeStampClientTests
         Assert.Equal(PKIStatus_Enum.Rejection, TSAResponseClient.ValdiateTSAResponse(response, Hash, New X509Certificate2(Path.Combine(RevokedSigner.Data, "ca.cer")), nonce, True))
         Assert.Equal(PKIFailureInfo_Enum.timeNotAvailable, TSAResponseClient.PKIFailureInfo)
 
+        ' A token granted with modifications is checked as well.
+        Dim grantedWithMods As New Asn1Node()
+        grantedWithMods.LoadData(response)
+        grantedWithMods.GetChildNode(0).GetChildNode(0).Data = New Byte() {PKIStatus_Enum.grantedWithMods}
+        Assert.Equal(PKIStatus_Enum.Rejection, TSAResponseClient.ValdiateTSAResponse(TSACommon.GetBytes(grantedWithMods), otherHash, TsaCertificate, nonce, True))
+
         ' The server rejects a SHA-256 imprint: SEQUENCE { version, SEQUENCE { SEQUENCE { sha256, NULL }, OCTET STRING } }.
         Dim sha256Request = "3036020101" & "3031300D06096086480165030402010500" & "0420" & New String("0"c, 64)
         Dim rejection = TSAManager.GetResponse(Enumerable.Range(0, 56).Select(Function(i) Convert.ToByte(sha256Request.Substring(i * 2, 2), 16)).ToArray())
