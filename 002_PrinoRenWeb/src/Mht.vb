@@ -27,10 +27,12 @@ Class Mht
 
         Sc.WriteText(html, ADODB.StreamWriteEnum.adWriteChar)
         Sc.Flush()
+        Sc.Close()
 
         Sc = bp.GetStream()
 
-        Return Sc.ReadText(Sc.Size())
+        convertWebControlToMHTString = Sc.ReadText(Sc.Size())
+        Sc.Close()
 
     End Function
 
@@ -42,8 +44,12 @@ Class Mht
         'Create a temporary file on disk.
         Dim filePath As String = System.IO.Path.Combine(path, Guid.NewGuid().ToString() + ".html")
         File.WriteAllText(filePath, html, Text.Encoding.GetEncoding(encodingName))
-        Dim resultMht As String = convertWebPageToMHTString("file://" + filePath, encodingName)
-        File.Delete(filePath)
+        Dim resultMht As String
+        Try
+            resultMht = convertWebPageToMHTString("file://" + filePath, encodingName)
+        Finally
+            File.Delete(filePath)
+        End Try
 
         Return resultMht
 
@@ -65,7 +71,7 @@ Class Mht
             convertWebPageToMHTString = sc_old.ReadText(sc_old.Size())
 
         Finally
-            sc_old.Close()
+            If Not sc_old Is Nothing Then sc_old.Close()
         End Try
 
     End Function
