@@ -26,13 +26,17 @@ Public Class TimeStampClientTests
         Assert.Equal(New Byte() {&HFF}, request.GetChildNode(3).Data)
     End Sub
 
+    Private Shared Sub AssertSendRequestGetsAGrantedToken(ByVal url As String)
+        Dim nonce = Guid.NewGuid()
+        Dim response = TSARequestBuilderClient.SendRequest(TSARequestBuilderClient.CreateRequest(Hash, nonce), url)
+        Assert.Equal(PKIStatus_Enum.Granted, TSAResponseClient.ValdiateTSAResponse(response, Hash, TsaCertificate, nonce, True))
+    End Sub
+
     <Fact>
     Public Sub SendRequestGetsAGrantedTokenFromTheServerExample()
-        Dim nonce = Guid.NewGuid()
         Dim listener = Example.TsaHost.Start("http://127.0.0.1:18318/tsa/")
         Try
-            Dim response = TSARequestBuilderClient.SendRequest(TSARequestBuilderClient.CreateRequest(Hash, nonce), "http://127.0.0.1:18318/tsa/")
-            Assert.Equal(PKIStatus_Enum.Granted, TSAResponseClient.ValdiateTSAResponse(response, Hash, TsaCertificate, nonce, True))
+            AssertSendRequestGetsAGrantedToken("http://127.0.0.1:18318/tsa/")
         Finally
             listener.Stop()
         End Try
@@ -40,7 +44,6 @@ Public Class TimeStampClientTests
 
     <Fact>
     Public Sub SendRequestReadsAChunkedAnswer()
-        Dim nonce = Guid.NewGuid()
         Dim listener As New Net.HttpListener()
         listener.Prefixes.Add("http://127.0.0.1:18319/tsa/")
         listener.Start()
@@ -54,9 +57,8 @@ Public Class TimeStampClientTests
                                                          context.Response.OutputStream.Write(reply, 0, reply.Length)
                                                          context.Response.Close()
                                                      End Sub)
-            Dim response = TSARequestBuilderClient.SendRequest(TSARequestBuilderClient.CreateRequest(Hash, nonce), "http://127.0.0.1:18319/tsa/")
+            AssertSendRequestGetsAGrantedToken("http://127.0.0.1:18319/tsa/")
             answering.Wait()
-            Assert.Equal(PKIStatus_Enum.Granted, TSAResponseClient.ValdiateTSAResponse(response, Hash, TsaCertificate, nonce, True))
         Finally
             listener.Stop()
         End Try
