@@ -19,7 +19,6 @@ namespace PrinoRen.TimeStamp.Server
 
         [ThreadStatic]
         static PKIStatus_Enum m_ePKIStatus;
-        static PKIFailureInfo_Enum m_ePKIFailureInfo;
         static string LegalCADirectory = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LegalCA");
         /// <summary>
         /// The status and failure info pass through per-thread static fields, so concurrent callers
@@ -33,16 +32,12 @@ namespace PrinoRen.TimeStamp.Server
             return TSResponseBuilder.GetResponse(p_oRequestAsByte, m_ePKIStatus, TSRequestParser.PKIFailureInfo);
         }
         /// <summary>
-        /// Matches on the issuer name string only. The directory is reread on every call, and the
-        /// XmlDocument created here is never used.
+        /// Matches on the issuer name string only. The directory is reread on every call.
         /// </summary>
         static bool IsCACertificateValid(X509Certificate2 p_oCACertificate)
         {
-            var oXmlDocument = new XmlDocument();
-
-            List<string> x;
-            x = LoadCA();
-            if (x.Contains(p_oCACertificate.Issuer))
+            List<string> oIssuerNames = LoadCA();
+            if (oIssuerNames.Contains(p_oCACertificate.Issuer))
             {
                 return true;
             }
@@ -55,10 +50,10 @@ namespace PrinoRen.TimeStamp.Server
         /// </summary>
         static List<string> LoadCA()
         {
-            List<string> x = new List<string>();
+            List<string> oIssuerNames = new List<string>();
             DirectoryInfo oLegalCADirInfo = new DirectoryInfo(LegalCADirectory);
             if (Directory.Exists(LegalCADirectory) == false)
-                return x;
+                return oIssuerNames;
             FileInfo[] aFileInfo = oLegalCADirInfo.GetFiles("*.xml",SearchOption.AllDirectories);
             for (var i = 0; i < aFileInfo.Length; i++)
             {
@@ -70,11 +65,11 @@ namespace PrinoRen.TimeStamp.Server
                 {
                     // Empty names are skipped and duplicates are dropped, so each issuer appears
                     // once however many files list it.
-                    if (issuerNode.InnerText != string.Empty && x.Contains(issuerNode.InnerText) == false)
-                        x.Add(issuerNode.InnerText);
+                    if (issuerNode.InnerText != string.Empty && oIssuerNames.Contains(issuerNode.InnerText) == false)
+                        oIssuerNames.Add(issuerNode.InnerText);
                 }
             }
-            return x;
+            return oIssuerNames;
         }
     }
 }

@@ -50,7 +50,7 @@ namespace PrinoRen.TimeStamp.Server
                             if (IsSequence(oAlgorithmNode))
                             {
                                 Asn1Node oAlgorithmIdentifierNode = oAlgorithmNode.GetChildNode(0);
-                                if (IsAlgoritmIdentifierValid(oAlgorithmIdentifierNode) == false)
+                                if (IsAlgorithmIdentifierValid(oAlgorithmIdentifierNode) == false)
                                 {
                                     m_ePKIFailureInfo = PKIFailureInfo_Enum.badAlg;
                                     return PKIStatus_Enum.Rejection;
@@ -142,7 +142,7 @@ namespace PrinoRen.TimeStamp.Server
         /// each call and compared as hex strings. Any other hash, including stronger ones, is
         /// rejected.
         /// </summary>
-        static bool IsAlgoritmIdentifierValid(Asn1Node p_oNode)
+        static bool IsAlgorithmIdentifierValid(Asn1Node p_oNode)
         {
             if ((p_oNode != null) && p_oNode.Tag == 0x06)
             {

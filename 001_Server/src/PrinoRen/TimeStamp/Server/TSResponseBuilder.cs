@@ -29,10 +29,9 @@ namespace PrinoRen.TimeStamp.Server
                 PKIStatus_Enum eRequestPKIStatus = p_eRequestPKIStatus;
 
                 Asn1Node oSequenceNode = null;
-                Asn1Node oPKIStatusNode = null;
                 Asn1Node oPKIFailureInfoNode = null;
                 Asn1Node oPKIFreeTextNode = null;
-                Asn1Node oPKIStatusInfoeNode = null;
+                Asn1Node oPKIStatusInfoNode = null;
 
                 try
                 {
@@ -43,7 +42,7 @@ namespace PrinoRen.TimeStamp.Server
                         //All Is Well - Let Us Send Sequence
                         oSequenceNode = TSACommon.GetSequenceNode();
                         eRequestPKIStatus = PKIStatus_Enum.Granted;
-                        oPKIStatusInfoeNode = TSACommon.GetPKIStateNode(PKIStatus_Enum.Granted);
+                        oPKIStatusInfoNode = TSACommon.GetPKIStateNode(PKIStatus_Enum.Granted);
                         if (eRequestPKIStatus != PKIStatus_Enum.Granted)
                         {
                             oPKIFailureInfoNode = TSACommon.GetPKIFailureInfoNode(PKIFailureInfo_Enum.badMessageCheck);
@@ -53,7 +52,7 @@ namespace PrinoRen.TimeStamp.Server
                     else
                     {
                         oSequenceNode = TSACommon.GetSequenceNode();
-                        oPKIStatusInfoeNode = TSACommon.GetPKIStateNode(p_eRequestPKIStatus);
+                        oPKIStatusInfoNode = TSACommon.GetPKIStateNode(p_eRequestPKIStatus);
                         oPKIFailureInfoNode = TSACommon.GetPKIFailureInfoNode(p_eRequestPKIFailureInfo);
                         oPKIFreeTextNode = TSACommon.GetPKIFreeTextNode(string.Empty);
                     }
@@ -63,7 +62,7 @@ namespace PrinoRen.TimeStamp.Server
                     //Bad Request
                     Logger.Instance().Error(exc);
                     eRequestPKIStatus = PKIStatus_Enum.Rejection;
-                    oPKIStatusInfoeNode = TSACommon.GetPKIStateNode(PKIStatus_Enum.Rejection);
+                    oPKIStatusInfoNode = TSACommon.GetPKIStateNode(PKIStatus_Enum.Rejection);
                     oPKIFailureInfoNode = TSACommon.GetPKIFailureInfoNode(PKIFailureInfo_Enum.other);
                     oPKIFreeTextNode = TSACommon.GetPKIFreeTextNode(string.Empty);
                 }
@@ -72,7 +71,7 @@ namespace PrinoRen.TimeStamp.Server
                     // PKIStatusInfo (status, free text, failure info) goes out for every status;
                     // the token only for Granted requests.
                     oResponseRootNode.AddChild(oSequenceNode);
-                    oSequenceNode.AddChild(oPKIStatusInfoeNode);
+                    oSequenceNode.AddChild(oPKIStatusInfoNode);
                     if (eRequestPKIStatus != PKIStatus_Enum.Granted)
                     {
                         oSequenceNode.AddChild(oPKIFreeTextNode);
@@ -98,31 +97,28 @@ namespace PrinoRen.TimeStamp.Server
         }
         internal static X509Certificate2 GetCertificate()
         {
-            X509Certificate2 oSignerCert = PrinoRen.Common.Certificate.GetSignCertificate(true, false);
-            return oSignerCert;
+            return PrinoRen.Common.Certificate.GetSignCertificate(true, false);
         }
         private static PrinoRen.Common.CryptoSignedObject<byte[]> GetSignedData(Asn1Node p_oSignedNode)
         {
-            PrinoRen.Common.CryptoSignedObject<byte[]> oCryptoSignedObject;
-            PKCS7Provider.PKCS7 sPKCS7Prov = new PKCS7Provider.PKCS7();
+            PKCS7Provider.PKCS7 oPKCS7Prov = new PKCS7Provider.PKCS7();
             
             // The signing time is read from the clock separately from genTime in TSTInfo, so the
             // two can differ by the time spent building the response.
             PrinoRen.Common.CryptoSignatureInfo oSigInfo = new PrinoRen.Common.CryptoSignatureInfo(GetCertificate(), Conversions.ToDate(GetDateTimeFromAuthorityAsDateTime()));
             PrinoRen.Common.SignParameters oSignParam = new PrinoRen.Common.SignParameters(oSigInfo);
-            oCryptoSignedObject = sPKCS7Prov.Sign(TSACommon.GetBytes(p_oSignedNode), oSignParam);
-            return oCryptoSignedObject;
+            return oPKCS7Prov.Sign(TSACommon.GetBytes(p_oSignedNode), oSignParam);
         }
 
         /// <summary>
         /// Child order follows TSTInfo: version, policy, messageImprint, serialNumber, genTime, and
         /// then an optional nonce. Changing the order changes the encoded structure.
         /// </summary>
-        static Asn1Node GetTSTInfoNode(Asn1Node p_oSignedNode)
+        static Asn1Node GetTSTInfoNode(Asn1Node p_oRequestNode)
         {
             Asn1Node oTSTInfoNode;
             oTSTInfoNode = TSACommon.GetSequenceNode();
-            if (p_oSignedNode != null)      //Get the Attributes from p_oSignedNode
+            if (p_oRequestNode != null)      //Get the Attributes from p_oRequestNode
             {
 
                 Asn1Node oVersionNode = TSACommon.GetVersionNode();
@@ -132,7 +128,7 @@ namespace PrinoRen.TimeStamp.Server
                 Asn1Node oMessageImprintNode;
                 // Takes the hashedMessage OCTET STRING data from request child 1, child 1. This
                 // depends on ParseRequest having already validated that path.
-                byte[] aMessageImprint = p_oSignedNode.GetChildNode(1).GetChildNode(1).Data;
+                byte[] aMessageImprint = p_oRequestNode.GetChildNode(1).GetChildNode(1).Data;
                 oMessageImprintNode = TSACommon.GetMessageImprintNode(aMessageImprint);
                 Asn1Node oSerialNumberNode = TSACommon.GetSerialNumberNode();
                 Asn1Node oGenTimeNode = new Asn1Node();
@@ -145,12 +141,11 @@ namespace PrinoRen.TimeStamp.Server
                 oTSTInfoNode.AddChild(oSerialNumberNode);
                 oTSTInfoNode.AddChild(oGenTimeNode);
                 //Nonce following the DateTime
-                Asn1Node oNonceNode = GetRequestNonce(p_oSignedNode);
+                Asn1Node oNonceNode = GetRequestNonce(p_oRequestNode);
                 if (oNonceNode != null)
                 {
                     oTSTInfoNode.AddChild(oNonceNode);
                 }
-                string sMessage = TSACommon.GetStringHex(oMessageImprintNode);
             }
             return oTSTInfoNode;
         }
@@ -177,11 +172,9 @@ namespace PrinoRen.TimeStamp.Server
         /// </summary>
         static string GetDateTimeFromAuthority()
         {
-            var UTCTime = DateTime.UtcNow.ToUniversalTime();
+            var UTCTime = DateTime.UtcNow;
 
-            var TimeStampMessage = UTCTime.ToString("yyyyMMddHHmmss.fffZ");
-
-            return TimeStampMessage;
+            return UTCTime.ToString("yyyyMMddHHmmss.fffZ");
         }
 
         /// <summary>
@@ -191,8 +184,8 @@ namespace PrinoRen.TimeStamp.Server
         /// </summary>
         static string GetDateTimeFromAuthorityAsDateTime()
         {
-            var UTCTime = DateTime.UtcNow.ToUniversalTime();
-            string UTCTimeString = UTCTime.ToString(("yyyy-MM-dd HH:mm:ss.fffZ"));
+            var UTCTime = DateTime.UtcNow;
+            string UTCTimeString = UTCTime.ToString("yyyy-MM-dd HH:mm:ss.fffZ");
             DateTime dtUTCTime = DateTime.Parse(UTCTimeString);
             
             return Conversions.ToString(dtUTCTime);
