@@ -13,26 +13,25 @@ Class Mht
     Public Shared Function convertWebControlToMHTString(ByVal html As String) As String
 
         Dim msg As New CDO.MessageClass()
-        Dim Sc As ADODB.Stream = Nothing
-        Dim bp As CDO.IBodyPart = msg
-        Dim rc As System.IO.MemoryStream = Nothing
+        Dim stream As ADODB.Stream = Nothing
+        Dim bodyPart As CDO.IBodyPart = msg
 
-        bp.ContentMediaType = "multipart/related"
+        bodyPart.ContentMediaType = "multipart/related"
 
-        Dim Hp As CDO.IBodyPart = bp.AddBodyPart(-1)
+        Dim htmlPart As CDO.IBodyPart = bodyPart.AddBodyPart(-1)
 
-        Hp.ContentMediaType = "text/html"
-        Hp.ContentTransferEncoding = "quoted-printable"
-        Sc = Hp.GetDecodedContentStream()
+        htmlPart.ContentMediaType = "text/html"
+        htmlPart.ContentTransferEncoding = "quoted-printable"
+        stream = htmlPart.GetDecodedContentStream()
 
-        Sc.WriteText(html, ADODB.StreamWriteEnum.adWriteChar)
-        Sc.Flush()
-        Sc.Close()
+        stream.WriteText(html, ADODB.StreamWriteEnum.adWriteChar)
+        stream.Flush()
+        stream.Close()
 
-        Sc = bp.GetStream()
+        stream = bodyPart.GetStream()
 
-        convertWebControlToMHTString = Sc.ReadText(Sc.Size())
-        Sc.Close()
+        convertWebControlToMHTString = stream.ReadText(stream.Size())
+        stream.Close()
 
     End Function
 
@@ -61,17 +60,17 @@ Class Mht
     Public Shared Function convertWebPageToMHTString(ByVal url As String, ByVal encodingName As String) As String
 
         Dim msg As New CDO.MessageClass()
-        Dim sc_old As ADODB.Stream = Nothing
+        Dim stream As ADODB.Stream = Nothing
 
         Try
             msg.MimeFormatted = True
             msg.CreateMHTMLBody(url, CDO.CdoMHTMLFlags.cdoSuggestDefault, "", "")
-            sc_old = msg.GetStream()
-            sc_old.Charset = encodingName
-            convertWebPageToMHTString = sc_old.ReadText(sc_old.Size())
+            stream = msg.GetStream()
+            stream.Charset = encodingName
+            convertWebPageToMHTString = stream.ReadText(stream.Size())
 
         Finally
-            If Not sc_old Is Nothing Then sc_old.Close()
+            If Not stream Is Nothing Then stream.Close()
         End Try
 
     End Function

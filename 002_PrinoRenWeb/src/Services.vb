@@ -18,7 +18,7 @@ Public Class Services
         Dim result As New SignResult()
         Dim cert As Security.Cryptography.X509Certificates.X509Certificate2 = Common.Certificate.GetSignCertificate(True, False)
         If cert Is Nothing Then
-            result.Text = CStr(Int32.Parse(CStr(1)))
+            result.Text = "1"
             Return result
         End If
 
@@ -31,9 +31,9 @@ Public Class Services
         Dim content As Byte() = System.Text.Encoding.UTF8.GetBytes(textToSign)
 
         ' info about the signing certificate and the current file to sign.
-        Dim signedObjCriptoInfo As New Common.CryptoSignatureInfo(cert)
-        signedObjCriptoInfo.fileName = filenameWithExtension
-        Dim parameters As New Common.SignParameters(signedObjCriptoInfo)
+        Dim signedObjCryptoInfo As New Common.CryptoSignatureInfo(cert)
+        signedObjCryptoInfo.fileName = filenameWithExtension
+        Dim parameters As New Common.SignParameters(signedObjCryptoInfo)
         parameters.signatureInfo.fileName = filenameWithExtension
 
         Dim signedObject As Common.CryptoSignedObject(Of Byte())
@@ -43,7 +43,7 @@ Public Class Services
             providerList = Utils.ProvidersHelper.getProvidersFromDirectory(providerFolderPath)
 
         Catch ex As Common.ProvidersNotFoundException
-            result.Text = CStr(Int32.Parse(CStr(2)))
+            result.Text = "2"
             Return result
         End Try
 
@@ -63,7 +63,7 @@ Public Class Services
         End Select
 
         If cryptoProvider Is Nothing Then
-            result.Text = CStr(Int32.Parse(CStr(2)))
+            result.Text = "2"
             Return result
         End If
 
@@ -85,7 +85,7 @@ Public Class Services
 
         End If
 
-        result.Text = CStr(Int32.Parse(CStr(0)))
+        result.Text = "0"
         Return result
 
     End Function

@@ -315,7 +315,7 @@ Namespace UI
                 Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), _varsScriptKey, String.Format(My.Resources.Resources.variablesDeclaration, _
                                                                                        _contentMhtControlName, _
                                                                                        _signedContentControlName, _
-                                                                                       Int32.Parse(CStr(CInt(CryptoProvider))), _
+                                                                                       CInt(CryptoProvider), _
                                                                                        ClientCryptoProvidersFolderPath, _
                                                                                        postBackScript, _
                                                                                        OnClientError, _
@@ -409,9 +409,7 @@ Namespace UI
         ''' <returns>boolean</returns>
         Private Function supportsCallback() As Boolean
 
-            Dim b As System.Web.HttpBrowserCapabilities = Context.Request.Browser
-
-            Return b.SupportsCallback
+            Return Context.Request.Browser.SupportsCallback
 
         End Function
 
