@@ -1,6 +1,6 @@
 Imports System.Net
 
-Imports LipingShare.LCLib.asn1Processor
+Imports LipingShare.LCLib.Asn1Processor
 Imports PrinoRen.TimeStamp.Common
 
 Public Class TSARequestBuilderClient
@@ -50,7 +50,7 @@ Public Class TSARequestBuilderClient
                 response.Close()
                 Return chunkedResponse.ToArray()
             End If
-            Dim bytesReturn = CType(Array.CreateInstance(Type.GetType("System.Byte"), readLength), Byte())
+            Dim bytesReturn = New Byte(CInt(readLength) - 1) {}
             Dim responseStream = response.GetResponseStream
             Dim offset As Integer = 0
             Do While offset < readLength

@@ -1,5 +1,5 @@
 Imports System.Security.Cryptography
-Imports LipingShare.LCLib.asn1Processor
+Imports LipingShare.LCLib.Asn1Processor
 Imports PrinoRen.TimeStamp.Common
 
 
@@ -32,7 +32,7 @@ Public Class TSAResponseClient
                             ByVal p_IsSign As Boolean _
                         ) As PKIStatus_Enum
 
-        Dim eStatus As PKIStatus_Enum = PKIStatus_Enum.rejection
+        Dim eStatus As PKIStatus_Enum = PKIStatus_Enum.Rejection
         Dim oResponse = New Asn1Node()
 
         Try
@@ -47,7 +47,7 @@ Public Class TSAResponseClient
                     ' Get the Status
                     eStatus = GetPKIStatus(oResponse)
 
-                    If eStatus = PKIStatus_Enum.granted OrElse eStatus = PKIStatus_Enum.grantedWithMods Then
+                    If eStatus = PKIStatus_Enum.Granted OrElse eStatus = PKIStatus_Enum.grantedWithMods Then
 
                         ' Verify the Signature
                         If VerifyCMSData(oResponse) Then
@@ -55,7 +55,7 @@ Public Class TSAResponseClient
                             Dim timeStampAsString = TSACommon.GetTimeStampAsString(p_oResponseAsByte)
                             Debug.Print("Timestamp: " & timeStampAsString)
 
-                            Dim strOldHash = LipingShare.LCLib.asn1Processor.asn1util.toHexString(p_oOriginalHashMessage)
+                            Dim strOldHash = Asn1Util.ToHexString(p_oOriginalHashMessage)
                             Dim strNewHash = TSACommon.GetResponseHashedMessage(oResponse)
 
                             Dim iLen As Integer = 4
@@ -65,12 +65,12 @@ Public Class TSAResponseClient
 
                             strNewHash = strNewHash.Substring(iLen, strOldHash.Length)
 
-                            Dim bResult As Boolean = IIf(strOldHash = strNewHash, True, False)
+                            Dim bResult As Boolean = (strOldHash = strNewHash)
 
                             ' Get and check the hash
                             If Not bResult Then
                                 m_ePKIFailureInfo = PKIFailureInfo_Enum.badDataFormat
-                                Return PKIStatus_Enum.rejection
+                                Return PKIStatus_Enum.Rejection
                             End If
 
                             ' get integrity of the TSA Cert
@@ -81,7 +81,7 @@ Public Class TSAResponseClient
 
                             If tsaCertificate Is Nothing OrElse Not String.Equals(tsaCertificate.GetCertHashString(), p_oOriginalTSACertificate.GetCertHashString(), StringComparison.OrdinalIgnoreCase) OrElse Not IsCertificateValidityPeriodValid(oResponse, p_oOriginalTSACertificate) Then
                                 m_ePKIFailureInfo = PKIFailureInfo_Enum.timeNotAvailable
-                                Return PKIStatus_Enum.rejection
+                                Return PKIStatus_Enum.Rejection
                             End If
 
                             '-- then do crl check... use CRL distribution point!
@@ -97,12 +97,12 @@ Public Class TSAResponseClient
                             ' Get and compare the nonce
                             If Not IsNonceValid(oResponse, p_oNonce) Then
                                 m_ePKIFailureInfo = PKIFailureInfo_Enum.badDataFormat
-                                Return PKIStatus_Enum.rejection
+                                Return PKIStatus_Enum.Rejection
                             End If
 
                         Else
                             m_ePKIFailureInfo = PKIFailureInfo_Enum.badDataFormat
-                            Return PKIStatus_Enum.rejection
+                            Return PKIStatus_Enum.Rejection
                         End If
 
                     Else
@@ -113,11 +113,11 @@ Public Class TSAResponseClient
 
                 Else
                     m_ePKIFailureInfo = PKIFailureInfo_Enum.badDataFormat
-                    Return PKIStatus_Enum.rejection
+                    Return PKIStatus_Enum.Rejection
                 End If
 
             Else
-                Return PKIStatus_Enum.rejection
+                Return PKIStatus_Enum.Rejection
             End If
 
         Catch ex As Exception
@@ -135,10 +135,10 @@ Public Class TSAResponseClient
         Dim oNode = p_oResponse.GetChildNode(0).GetChildNode(0)
 
         If Not oNode Is Nothing Then
-            Return CType(oNode.data(0), PKIStatus_Enum)
+            Return CType(oNode.Data(0), PKIStatus_Enum)
         End If
 
-        Return PKIStatus_Enum.rejection
+        Return PKIStatus_Enum.Rejection
 
     End Function  ' GetPKIStatus
 
@@ -148,7 +148,7 @@ Public Class TSAResponseClient
         Dim oNode = p_oResponse.GetChildNode(0).GetChildNode(2)
 
         If Not oNode Is Nothing Then
-            Return CType(oNode.data(0), PKIFailureInfo_Enum)
+            Return CType(oNode.Data(0), PKIFailureInfo_Enum)
         End If
 
         Return PKIFailureInfo_Enum.badAlg
@@ -174,10 +174,10 @@ Public Class TSAResponseClient
             Return False
         End If
 
-        Dim compare = TSACommon.ConvertByteArraytoString(oNode.data)
+        Dim compare = TSACommon.ConvertByteArraytoString(oNode.Data)
         Dim orig = TSACommon.ConvertByteArraytoString(p_oNonce.ToByteArray())
 
-        Return IIf(compare = orig, True, False)
+        Return compare = orig
 
     End Function  ' IsNonceValid
 #End Region
@@ -192,7 +192,7 @@ Public Class TSAResponseClient
         Dim oNode = p_oResponse.GetChildNode(0)
 
         If Not oNode Is Nothing Then
-            iTsaVersion = CInt(oNode.data(0))
+            iTsaVersion = CInt(oNode.Data(0))
         End If
 
 
@@ -217,12 +217,12 @@ Public Class TSAResponseClient
             If Not bytes Is Nothing Then
 
 
-                Dim centralParameters As New PrinoRen.Common.VerifyParameters
-                centralParameters.checkCRL = False
-                centralParameters.CheckTrustChain = False
+                Dim verifyParameters As New PrinoRen.Common.VerifyParameters
+                verifyParameters.checkCRL = False
+                verifyParameters.CheckTrustChain = False
 
                 '-- do not do crl check here... done in verify signature later on-- 
-                Dim contentInfo As PrinoRen.Common.CryptoSignedObject(Of Byte()) = pkcs7.VerifySignature(bytes, centralParameters)
+                Dim contentInfo As PrinoRen.Common.CryptoSignedObject(Of Byte()) = pkcs7.VerifySignature(bytes, verifyParameters)
 
                 If Not contentInfo Is Nothing AndAlso Not contentInfo.ContentInfo Is Nothing Then
                     Return True
@@ -241,8 +241,8 @@ Public Class TSAResponseClient
 
     Private Shared Function IsCertificateValidityPeriodValid(ByVal p_oResponse As Asn1Node, ByVal p_oTSACert As X509Certificates.X509Certificate2) As Boolean
 
-        Dim timestampe = TSACommon.GetTimeStamp(p_oResponse)
-        If timestampe <= p_oTSACert.NotAfter AndAlso timestampe >= p_oTSACert.NotBefore Then
+        Dim genTime = TSACommon.GetTimeStamp(p_oResponse)
+        If genTime <= p_oTSACert.NotAfter AndAlso genTime >= p_oTSACert.NotBefore Then
             Return True
         End If
         Return False
